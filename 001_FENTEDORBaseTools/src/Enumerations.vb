@@ -79,8 +79,8 @@ Public Module Enumerations
 		ShiftAndControl = 6
 		Winkey = 8
 		WinkeyAndAlt = 9
-		WinkeyAndControl = 16
-		WinkeyAndShift = 18
+		WinkeyAndControl = 10
+		WinkeyAndShift = 12
 	End Enum
 
 	Public Enum ScrollDirection

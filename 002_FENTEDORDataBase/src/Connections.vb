@@ -59,7 +59,7 @@ Public Module Connections
         Try
             'Execute the command
             If DB_Connection_SQL IsNot Nothing Then
-                Dim _cmd As New SqlCommand(cmd, DB_Connection_SQL)
+                Dim _cmd As New SqlCommand(cmd, DB_Connection_SQL, Transaction_SQL)
                 OpenConnection()
                 _cmd.ExecuteNonQuery()
                 _cmd.Dispose()
@@ -82,7 +82,7 @@ Public Module Connections
         Try
             'Delete records from the specified table name
             If DB_Connection_SQL IsNot Nothing Then
-                Dim _cmd As New SqlCommand("Delete From " & tbl, DB_Connection_SQL)
+                Dim _cmd As New SqlCommand("Delete From " & tbl, DB_Connection_SQL, Transaction_SQL)
                 OpenConnection()
                 _cmd.ExecuteNonQuery()
                 _cmd.Dispose()
@@ -106,7 +106,7 @@ Public Module Connections
         Try
             'Delete records from the specified table name
             If DB_Connection_SQL IsNot Nothing Then
-                Dim _cmd As New SqlCommand("Delete From " & tbl.TableName, DB_Connection_SQL)
+                Dim _cmd As New SqlCommand("Delete From " & tbl.TableName, DB_Connection_SQL, Transaction_SQL)
                 OpenConnection()
                 _cmd.ExecuteNonQuery()
                 _cmd.Dispose()
@@ -131,7 +131,7 @@ Public Module Connections
         If DB_Connection_SQL IsNot Nothing Then
             tbl = New DataTable With {.TableName = tbl.TableName}
             'Load data from the SQL table name
-            Dim _dta As New SqlDataAdapter("Select * From " & tbl.TableName, DB_Connection_SQL)
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select * From " & tbl.TableName, DB_Connection_SQL, Transaction_SQL))
             _dta.Fill(tbl)
             _dta.Dispose()
             Return tbl
@@ -155,7 +155,7 @@ Public Module Connections
 
             Dim tbl As New DataTable With {.TableName = tblName}
             'Load data from the SQL table name
-            Dim _dta As New SqlDataAdapter("Select * From " & tbl.TableName, DB_Connection_SQL)
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select * From " & tbl.TableName, DB_Connection_SQL, Transaction_SQL))
             _dta.Fill(tbl)
             _dta.Dispose()
             Return tbl
@@ -177,7 +177,7 @@ Public Module Connections
         If DB_Connection_SQL IsNot Nothing Then
             tbl = New DataTable With {.TableName = tbl.TableName}
             'Load data from the SQL table name
-            Dim _dta As New SqlDataAdapter("Select * From " & tbl.TableName & " Where " & query, DB_Connection_SQL)
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select * From " & tbl.TableName & " Where " & query, DB_Connection_SQL, Transaction_SQL))
             _dta.Fill(tbl)
             _dta.Dispose()
             Return tbl
@@ -199,7 +199,7 @@ Public Module Connections
         If DB_Connection_SQL IsNot Nothing Then
             Dim _tbl As New DataTable With {.TableName = tbl}
             'Load data from the SQL table name
-            Dim _dta As New SqlDataAdapter("Select * From " & tbl & " Where " & query, DB_Connection_SQL)
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select * From " & tbl & " Where " & query, DB_Connection_SQL, Transaction_SQL))
             _dta.Fill(_tbl)
             _dta.Dispose()
             Return _tbl
@@ -223,7 +223,7 @@ Public Module Connections
         If DB_Connection_SQL IsNot Nothing Then
             tbl = New DataTable With {.TableName = tbl.TableName}
             'Load data from the SQL table name where the specified columns and query conditions are met
-            Dim _dta As New SqlDataAdapter("Select " & columns & " From " & tbl.TableName & " Where " & query, DB_Connection_SQL)
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select " & columns & " From " & tbl.TableName & " Where " & query, DB_Connection_SQL, Transaction_SQL))
             _dta.Fill(tbl)
             _dta.Dispose()
             Return tbl
@@ -246,7 +246,7 @@ Public Module Connections
         'Check if the connection is SQL
         If DB_Connection_SQL IsNot Nothing Then
             tbl = New DataTable With {.TableName = tbl.TableName}
-            Dim _dta As New SqlDataAdapter("Select " & columns & " From " & tbl.TableName & " Where " & query & " Order By " & sortorder, DB_Connection_SQL)
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select " & columns & " From " & tbl.TableName & " Where " & query & " Order By " & sortorder, DB_Connection_SQL, Transaction_SQL))
             _dta.Fill(tbl)
             _dta.Dispose()
             Return tbl
@@ -270,7 +270,7 @@ Public Module Connections
         'check if the connection is SQL
         If DB_Connection_SQL IsNot Nothing Then
             'SQL connection is open, execute the SQL command and create a data adapter to fill the table with the result set
-            Dim _DataAdapter As New SqlDataAdapter("Select " & IIf(limit <> "", " TOP " & limit & " ", "") & columns & " From " & tbl.TableName & IIf(query <> "", " Where " & query, "") & IIf(SortOrder <> "", " Order By " & SortOrder, ""), DB_Connection_SQL)
+            Dim _DataAdapter As New SqlDataAdapter(New SqlCommand("Select " & IIf(limit <> "", " TOP " & limit & " ", "") & columns & " From " & tbl.TableName & IIf(query <> "", " Where " & query, "") & IIf(SortOrder <> "", " Order By " & SortOrder, ""), DB_Connection_SQL, Transaction_SQL))
             'fill the table with the result set
             _DataAdapter.Fill(tbl)
             _DataAdapter.Dispose()
@@ -292,7 +292,7 @@ Public Module Connections
         'check if the SQL connection is open
         If DB_Connection_SQL IsNot Nothing Then
             'initialize SqlDataAdapter to fill the DataTable with data from the SQL database
-            Dim _DataAdapter As New SqlDataAdapter("Select " & IIf(limit <> "", " TOP " & limit & " ", "") & columns & " From " & tbl & IIf(query <> "", " Where " & query, "") & IIf(SortOrder <> "", " Order By " & SortOrder, ""), DB_Connection_SQL)
+            Dim _DataAdapter As New SqlDataAdapter(New SqlCommand("Select " & IIf(limit <> "", " TOP " & limit & " ", "") & columns & " From " & tbl & IIf(query <> "", " Where " & query, "") & IIf(SortOrder <> "", " Order By " & SortOrder, ""), DB_Connection_SQL, Transaction_SQL))
             'fill the DataTable with data
             _DataAdapter.Fill(dt)
             _DataAdapter.Dispose()
@@ -315,7 +315,7 @@ Public Module Connections
 
     Public Sub LoadData(ByRef tbl As DataTable, ByRef dta As SqlDataAdapter, ByVal ID As Integer)
         tbl = New DataTable With {.TableName = tbl.TableName}
-        dta = New SqlDataAdapter("Select * From " & tbl.TableName & " Where ID=" & ID, DB_Connection_SQL)
+        dta = New SqlDataAdapter(New SqlCommand("Select * From " & tbl.TableName & " Where ID=" & ID, DB_Connection_SQL, Transaction_SQL))
         dta.Fill(tbl)
     End Sub
 End Module

@@ -8,7 +8,7 @@ Public Module StructureControl
         Try
             If DB_Connection_SQL IsNot Nothing Then
                 tbl = New DataTable With {.TableName = tbl.TableName}
-                Dim _dta As New SqlDataAdapter("Select * From " & tbl.TableName & " Where ID=-1", DB_Connection_SQL)
+                Dim _dta As New SqlDataAdapter(New SqlCommand("Select * From " & tbl.TableName & " Where ID=-1", DB_Connection_SQL, Transaction_SQL))
                 _dta.Fill(tbl)
                 _dta.Dispose()
                 tbl.Dispose()
@@ -34,7 +34,7 @@ Public Module StructureControl
         Try
             If DB_Connection_SQL IsNot Nothing Then
                 Dim sql = String.Format("Select * From {0} Where ID=-1", tbl)
-                Dim _dta As New SqlDataAdapter(sql, DB_Connection_SQL)
+                Dim _dta As New SqlDataAdapter(New SqlCommand(sql, DB_Connection_SQL, Transaction_SQL))
                 Dim _tbl As New System.Data.DataTable
                 _dta.Fill(_tbl)
                 _dta.Dispose()

@@ -170,6 +170,24 @@ Public Module Transactions
 
     End Sub
 
+    'returns the first row of the table whose Key column holds the key, or Nothing when there is none
+    Function ReturnRowByKey(ByVal tbl As DataTable, ByVal key As String) As DataRow
+        Dim t As New DataTable With {.TableName = tbl.TableName}
+        If DB_Connection_SQL IsNot Nothing Then
+            Dim _dta As New SqlDataAdapter(New SqlCommand("Select * From " & tbl.TableName & " Where [Key]=@Key", DB_Connection_SQL, Transaction_SQL))
+            _dta.SelectCommand.Parameters.AddWithValue("@Key", key)
+            _dta.Fill(t)
+            _dta.Dispose()
+        ElseIf DB_Connection_SQLite IsNot Nothing Then
+            Dim _dta As New SQLiteDataAdapter("Select * From " & tbl.TableName & " Where [Key]=@Key", DB_Connection_SQLite)
+            _dta.SelectCommand.Parameters.AddWithValue("@Key", key)
+            _dta.Fill(t)
+            _dta.Dispose()
+        End If
+        If t.Rows.Count > 0 Then Return t.Rows(0)
+        Return Nothing
+    End Function
+
     Function GetOptions(ByVal key As String) As String
         Dim t As New DataTable With {.TableName = "tblOptions"}
         ' Single quotes are doubled so the key stays inside the literal. For example, it's becomes
