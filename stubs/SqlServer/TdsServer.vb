@@ -49,37 +49,46 @@ Public Class TdsSession
                 Dim message = ReadMessage(type)
                 If message Is Nothing Then Exit Do
                 Dim r As New BinaryReader(New MemoryStream(message), Encoding.Unicode)
-                Select Case type
-                    Case &H12 ' PRELOGIN: version, then encryption not supported
-                        _out.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 16, 0, 0, 0, 0, 0, 2})
-                    Case &H10 ' LOGIN7: any login is taken
-                        Token(&HAD, Sub(w)
-                                        w.Write(CByte(1))
-                                        w.Write(New Byte() {&H74, 0, 0, 4})
-                                        WriteBVarchar(w, "SQLite stand-in")
-                                        w.Write(New Byte() {16, 0, 0, 0})
-                                    End Sub)
-                        Token(&HE3, Sub(w)
-                                        w.Write(CByte(7))
-                                        w.Write(CByte(Collation.Length))
-                                        w.Write(Collation)
-                                        w.Write(CByte(0))
-                                    End Sub)
-                        WriteDone(DONE, 0, 0)
-                    Case &H1 ' SQL batch
-                        SkipHeaders(r)
-                        Execute(Encoding.Unicode.GetString(r.ReadBytes(message.Length)), Nothing, DONE)
-                    Case &H3 ' RPC
-                        SkipHeaders(r)
-                        Rpc(r)
-                    Case &HE ' transaction manager request
-                        SkipHeaders(r)
-                        TransactionRequest(r.ReadUInt16())
-                    Case &H6 ' attention
-                        WriteDone(DONE, &H20, 0)
-                End Select
+                Try
+                    Select Case type
+                        Case &H12 ' PRELOGIN: version, then encryption not supported
+                            _out.Write(New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, 16, 0, 0, 0, 0, 0, 2})
+                        Case &H10 ' LOGIN7: any login is taken
+                            Token(&HAD, Sub(w)
+                                            w.Write(CByte(1))
+                                            w.Write(New Byte() {&H74, 0, 0, 4})
+                                            WriteBVarchar(w, "SQLite stand-in")
+                                            w.Write(New Byte() {16, 0, 0, 0})
+                                        End Sub)
+                            Token(&HE3, Sub(w)
+                                            w.Write(CByte(7))
+                                            w.Write(CByte(Collation.Length))
+                                            w.Write(Collation)
+                                            w.Write(CByte(0))
+                                        End Sub)
+                            WriteDone(DONE, 0, 0)
+                        Case &H1 ' SQL batch
+                            SkipHeaders(r)
+                            Execute(Encoding.Unicode.GetString(r.ReadBytes(message.Length)), Nothing, DONE)
+                        Case &H3 ' RPC
+                            SkipHeaders(r)
+                            Rpc(r)
+                        Case &HE ' transaction manager request
+                            SkipHeaders(r)
+                            TransactionRequest(r.ReadUInt16())
+                        Case &H6 ' attention
+                            WriteDone(DONE, &H20, 0)
+                    End Select
+                Catch ex As Exception
+                    ' a failed statement, or a request that this stand-in can't serve, is answered with its error
+                    _out = New BinaryWriter(New MemoryStream(), Encoding.Unicode)
+                    WriteError(ex.Message)
+                    WriteDone(DONE, DONE_ERROR, 0)
+                End Try
                 Send()
             Loop
+        Catch ex As IOException
+            ' the client has gone, or the process is ending
         Finally
             _db.Dispose()
             _client.Close()
@@ -142,11 +151,9 @@ Public Class TdsSession
             values.Add(New SQLiteParameter(paramName, ReadValue(r)))
         End While
         If Not name.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) OrElse values.Count < 1 Then
-            WriteError("Only sp_executesql is served by this stand-in, not " & name)
-            WriteDone(DONEPROC, DONE_ERROR, 0)
-        Else
-            Execute(CStr(values(0).Value), values.Skip(2), DONEPROC)
+            Throw New NotSupportedException("Only sp_executesql is served by this stand-in, not " & name)
         End If
+        Execute(CStr(values(0).Value), values.Skip(2), DONEPROC)
     End Sub
 
     ' Reads a parameter's TYPE_INFO and value.
@@ -204,20 +211,11 @@ Public Class TdsSession
             Case 5 : envType = 8 : sql = "BEGIN"
             Case 7 : envType = 9 : sql = "COMMIT"
             Case 8 : envType = 10 : sql = "ROLLBACK"
-            Case Else
-                WriteError("Transaction request " & request & " is not served by this stand-in")
-                WriteDone(DONE, DONE_ERROR, 0)
-                Return
+            Case Else : Throw New NotSupportedException("Transaction request " & request & " is not served by this stand-in")
         End Select
-        Try
-            Using cmd As New SQLiteCommand(sql, _db)
-                cmd.ExecuteNonQuery()
-            End Using
-        Catch ex As Exception
-            WriteError(ex.Message)
-            WriteDone(DONE, DONE_ERROR, 0)
-            Return
-        End Try
+        Using cmd As New SQLiteCommand(sql, _db)
+            cmd.ExecuteNonQuery()
+        End Using
         If request = 5 Then _transactionId += 1
         Token(&HE3, Sub(w)
                         w.Write(envType)
@@ -237,24 +235,18 @@ Public Class TdsSession
         sql = Regex.Replace(sql, "SET\s+(FMTONLY|NO_BROWSETABLE)\s+(ON|OFF)\s*;?", "", RegexOptions.IgnoreCase).Trim()
         ' SQL Server's row limit, Select TOP n ..., is SQLite's Limit n
         sql = Regex.Replace(sql, "^Select\s+TOP\s+(\d+)\s+(.*)$", "Select $2 Limit $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-        Try
-            Using cmd As New SQLiteCommand(sql, _db)
-                If parameters IsNot Nothing Then cmd.Parameters.AddRange(parameters.ToArray())
-                Using reader = cmd.ExecuteReader(If(browse, CommandBehavior.KeyInfo, CommandBehavior.Default))
-                    Do
-                        If reader.FieldCount > 0 Then
-                            Dim rows = WriteResult(reader, formatOnly, browse)
-                            WriteDone(If(doneToken = DONE, DONE, DONEINPROC), DONE_MORE Or DONE_COUNT, rows, &HC1)
-                        End If
-                    Loop While reader.NextResult()
-                    WriteDone(doneToken, If(reader.RecordsAffected >= 0, DONE_COUNT, 0US), Math.Max(0, reader.RecordsAffected))
-                End Using
+        Using cmd As New SQLiteCommand(sql, _db)
+            If parameters IsNot Nothing Then cmd.Parameters.AddRange(parameters.ToArray())
+            Using reader = cmd.ExecuteReader(If(browse, CommandBehavior.KeyInfo, CommandBehavior.Default))
+                Do
+                    If reader.FieldCount > 0 Then
+                        Dim rows = WriteResult(reader, formatOnly, browse)
+                        WriteDone(If(doneToken = DONE, DONE, DONEINPROC), DONE_MORE Or DONE_COUNT, rows, &HC1)
+                    End If
+                Loop While reader.NextResult()
+                WriteDone(doneToken, If(reader.RecordsAffected >= 0, DONE_COUNT, 0US), Math.Max(0, reader.RecordsAffected))
             End Using
-        Catch ex As Exception
-            _out = New BinaryWriter(New MemoryStream(), Encoding.Unicode)
-            WriteError(ex.Message)
-            WriteDone(doneToken, DONE_ERROR, 0)
-        End Try
+        End Using
     End Sub
 
     ' COLMETADATA, in browse mode TABNAME and COLINFO, then the rows; returns how many rows.
