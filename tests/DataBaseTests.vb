@@ -86,6 +86,7 @@ Public Class DataBaseTests
 
     <Fact>
     Public Sub OptionsAreAddedUpdatedAndRead()
+        Assert.ThrowsAny(Of Exception)(Sub() Transactions.SaveOptions("color", "red"))
         CheckOptionsTable()
         CheckOptionsTable()
         Transactions.SaveOptions("color", "red")
@@ -105,6 +106,7 @@ Public Class DataBaseTests
         Dim rows = LoadData("tblSettings").Rows
         Assert.Equal(1, rows.Count)
         Assert.Equal("12", rows(0)("Value"))
+        Assert.ThrowsAny(Of Exception)(Sub() SaveByKey("tblMissing", "size", "10"))
     End Sub
 
     <Fact>
@@ -123,6 +125,13 @@ Public Class DataBaseTests
         Assert.False(CheckForDuplicateValue("tblItems", "Amount", 5))
         Assert.True(CheckForDuplicateValue("tblItems", "Price", 2.25))
         Assert.False(CheckForDuplicateValue("tblItems", "Price", 2.5))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.True(CheckForDuplicateValue("tblItems", "Price", 2.25))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>

@@ -15,6 +15,7 @@ Public Module Connections
             DB_Connection_SQL = New SqlConnection(Path)
         Else
             'File path
+            DB_Connection_SQL = Nothing
             If Not FileIO.FileSystem.FileExists(Path) Then SQLiteConnection.CreateFile(Path)
             DB_Connection_SQLite = New SQLiteConnection("Data Source=" & Path & ";Version=3")
         End If
@@ -33,7 +34,7 @@ Public Module Connections
                 End If
             End If
         Catch ex As Exception
-
+            Throw
         End Try
     End Sub
 

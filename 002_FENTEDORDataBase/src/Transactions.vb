@@ -115,7 +115,7 @@ Public Module Transactions
                     Dim dta As New SqlClient.SqlDataAdapter
                     LoadData(t, dta, ID)
                     ' This assumes the reload returned the row at index 0. If it did not, the
-                    ' error is caught below.
+                    ' error is thrown to the caller.
                     t.Rows(0).Item("Value") = Val
                     SaveData(t, dta)
                 ElseIf DB_Connection_SQLite IsNot Nothing Then
@@ -128,6 +128,7 @@ Public Module Transactions
 
             End If
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub
@@ -166,6 +167,7 @@ Public Module Transactions
 
             End If
         Catch ex As Exception
+            Throw
         End Try
 
     End Sub

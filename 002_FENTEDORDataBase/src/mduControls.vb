@@ -7,7 +7,7 @@ Public Module mduControls
     Public Function CheckForDuplicateValue(ByVal tbl As String, ByVal column As String, ByVal value As String) As Boolean
 
         ' Load data from the table
-        Dim _tbl As DataTable = LoadData(tbl, column & " LIKE '" & Replace(value, "'", "''") & "'")
+        Dim _tbl As DataTable = LoadData(tbl, column & " LIKE '" & Replace(Replace(Replace(Replace(value, "'", "''"), "\", "\\"), "%", "\%"), "_", "\_") & "' ESCAPE '\'")
 
         ' Check if the duplicated data was found
         If _tbl.Rows.Count > 0 Then
@@ -45,7 +45,7 @@ Public Module mduControls
     Public Function CheckForDuplicateValue(ByVal tbl As String, ByVal column As String, ByVal value As Double) As Boolean
 
         ' Load data from the table
-        Dim _tbl As DataTable = LoadData(tbl, column & " = " & CStr(value))
+        Dim _tbl As DataTable = LoadData(tbl, column & " = " & value.ToString(Globalization.CultureInfo.InvariantCulture))
 
         ' Check if the duplicated data was found
         If _tbl.Rows.Count > 0 Then
