@@ -6,32 +6,32 @@ Public Module Transactions
     'this procedure will save a table just like the Loaddata routine, except it saves changes
     '**** Will not save if there is one row in the table without a unique ID
     Sub SaveData(ByVal tbl As DataTable, ByVal dta As SQLiteDataAdapter)
-        Dim xeb As SQLiteCommandBuilder
+        Dim commandBuilder As SQLiteCommandBuilder
         'set commands
-        xeb = New SqLiteCommandBuilder(dta)
+        commandBuilder = New SQLiteCommandBuilder(dta)
         ' The command builder creates these commands from the adapter's select command, so that
         ' command must already be set before this method is called.
-        dta.InsertCommand = xeb.GetInsertCommand()
-        dta.DeleteCommand = xeb.GetDeleteCommand()
-        dta.UpdateCommand = xeb.GetUpdateCommand()
+        dta.InsertCommand = commandBuilder.GetInsertCommand()
+        dta.DeleteCommand = commandBuilder.GetDeleteCommand()
+        dta.UpdateCommand = commandBuilder.GetUpdateCommand()
         'save changes
         dta.Update(tbl)
         ' The adapter and the table passed in are both disposed here, so callers must not use
         ' either one after saving.
-        xeb.Dispose()
+        commandBuilder.Dispose()
         dta.Dispose()
         tbl.Dispose()
     End Sub
     Sub SaveData(ByVal tbl As DataTable, ByVal dta As SqlDataAdapter)
-        Dim xeb As SqlCommandBuilder
+        Dim commandBuilder As SqlCommandBuilder
         'set commands
-        xeb = New SqlCommandBuilder(dta)
-        dta.InsertCommand = xeb.GetInsertCommand()
-        dta.DeleteCommand = xeb.GetDeleteCommand()
-        dta.UpdateCommand = xeb.GetUpdateCommand()
+        commandBuilder = New SqlCommandBuilder(dta)
+        dta.InsertCommand = commandBuilder.GetInsertCommand()
+        dta.DeleteCommand = commandBuilder.GetDeleteCommand()
+        dta.UpdateCommand = commandBuilder.GetUpdateCommand()
         'save changes
         dta.Update(tbl)
-        xeb.Dispose()
+        commandBuilder.Dispose()
         dta.Dispose()
         tbl.Dispose()
     End Sub
