@@ -40,8 +40,7 @@ Public Class ListViewItemOld
     ''' </summary>
     Public Function IsValid() As Boolean
         Try
-            Dim attr As IO.FileAttributes = IO.File.GetAttributes(_Path)
-            Dim isDir As Boolean = attr.HasFlag(IO.FileAttributes.Directory)
+            IO.File.GetAttributes(_Path)
             Return True
         Catch ex As Exception
             Return False
@@ -64,8 +63,7 @@ Public Class ListViewItemOld
     Public Function IsDirectory() As Boolean
         Try
             Dim attr As IO.FileAttributes = IO.File.GetAttributes(_Path)
-            Dim isDir As Boolean = attr.HasFlag(IO.FileAttributes.Directory)
-            Return isDir
+            Return attr.HasFlag(IO.FileAttributes.Directory)
         Catch ex As Exception
             Return False
         End Try
