@@ -26,7 +26,7 @@ Public Class HotkeyControl
         ' Asc reads only the first character of the upper-cased text, and Windows uses the ASCII
         ' codes of letters and digits as their key codes, so "a" becomes 65. An empty triggerKey
         ' throws.
-        RegisterHotKey(sourceForm.Handle, id, CType(modifier, Integer), Asc(triggerKey.ToUpper))
+        RegisterHotKey(sourceForm.Handle, id, modifier, Asc(triggerKey.ToUpper))
         System.Threading.Thread.Sleep(50)
     End Sub
 
