@@ -29,7 +29,7 @@ Imports System.IO
       ' VB string equality treats Nothing as empty, so an unset path also returns NoteFound.
       If _FilePath = "" Then Return Enumerations.PathType.NoteFound
       Try
-        If File.GetAttributes(_FilePath).HasFlag(FileAttributes.Directory) = True Then
+        If File.GetAttributes(_FilePath).HasFlag(FileAttributes.Directory) Then
           Return Enumerations.PathType.Directory
         Else
           Return Enumerations.PathType.File
