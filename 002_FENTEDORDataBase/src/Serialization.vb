@@ -6,7 +6,7 @@ Imports System.Xml.Serialization
 
 Public Module Serialization
     Public Function DeserializeObject(ByVal _Str As String, ByVal obj As Object) As Object
-        Dim _obj As New Object
+        Dim _obj As Object
         'create text reader that reads from memeory for encoding the xml string text
         Using reader = New StreamReader(New MemoryStream(Encoding.UTF8.GetBytes(_Str)))
             'create serializer based on the a blank entry class obj
